@@ -219,7 +219,7 @@ Public Class DisplayForm_C
                     Dim str As String = ""
                     ' The reference gateway is empty, so it never splits into four parts. The
                     ' GW column therefore always reads "C".
-                    str = CompareIPAddress(NC.IPAddress.split(" ")(0), NC.DefaultIPGateway, NC.IPSubnet, "192.168.10.20", "", "255.255.0.0")
+                    str = CompareIPAddress(NC.IPAddress.split(" ")(0), NC.DefaultIPGateway, stripSpace(NC.IPSubnet), "192.168.10.20", "", "255.255.0.0")
                     Console.WriteLine(str)
                     sw.WriteLine(str)
                 End If

@@ -456,8 +456,8 @@ Public Class SystemHardwareInfo
     End Function
 
     ''' <summary>
-    ''' Compares case-insensitively against the device class names, and two different class names
-    ''' both map to "cytaVio". Unmatched names return "Unknown".
+    ''' Compares case-insensitively against the device class names, and three different class names
+    ''' map to "cytaVio". Unmatched names return "Unknown".
     ''' </summary>
     Private Function determineWin32Class(ByVal strDeviceClass As String) As String
         If String.Compare(strDeviceClass, "COMPUTER", True) = 0 Then
@@ -474,7 +474,7 @@ Public Class SystemHardwareInfo
             Return "Media"
         ElseIf String.Compare(strDeviceClass, "USB", True) = 0 Then
             Return "USBController"
-        ElseIf String.Compare(strDeviceClass, "ZSPACEDEVICES", True) = 0 Or String.Compare(strDeviceClass, "VELVIBEXDEVICES", True) = 0 Then
+        ElseIf String.Compare(strDeviceClass, "ZSPACEDEVICES", True) = 0 Or String.Compare(strDeviceClass, "VELVIBEXDEVICES", True) = 0 Or String.Compare(strDeviceClass, "CYTAVIODEVICES", True) = 0 Then
             Return "cytaVio"
 
         End If
