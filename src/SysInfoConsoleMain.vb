@@ -129,7 +129,8 @@ Module SysInfoConsoleMain
             Dim showproc As New Process
             showproc.StartInfo.FileName = "Explorer"
             If System.IO.Directory.Exists(folderToZip) Then
-                showproc.StartInfo.Arguments = folderToZip
+                ' Quoted, with a closing backslash doubled so that it does not escape the quote.
+                showproc.StartInfo.Arguments = """" & folderToZip & If(folderToZip.EndsWith("\"), "\", "") & """"
                 showproc.Start()
             End If
         Catch ex As Exception
