@@ -4,10 +4,7 @@
 Public Class UacCheck
 
     Public Function GetUserLevel() As String
-        If UacHelper.IsProcessElevated Then
-            Return "User " & Environment.UserName & " runs the profiler as administrator"
-        End If
-        Return "User " & Environment.UserName & " runs the profiler without administrator rights"
+        Return "User " & Environment.UserName & " runs the profiler " & If(UacHelper.IsProcessElevated, "as administrator", "without administrator rights")
     End Function
 
 End Class
