@@ -11,6 +11,7 @@ Public Class ProfilerTests
     Implements IDisposable
 
     Private ReadOnly programFolder As String = Path.Combine(Path.GetTempPath(), "evneZa-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly stubsFolder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
     Private ReadOnly logFolder As String = Path.Combine(programFolder, "C:\cytaVio\Logs\IZAtlas\")
 
     ' The devices that the hardware report rests on; single quotes stand for JSON's double quotes.
@@ -56,7 +57,7 @@ Public Class ProfilerTests
         start.EnvironmentVariables("WMI_MACHINE_FILE") = machineFile
         start.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(programFolder, "registry")
         start.EnvironmentVariables("CYTAVIO_FIRMWARE_FILE") = Path.Combine(programFolder, "firmware.txt")
-        start.EnvironmentVariables("PATH") = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs")) & ":" & Environment.GetEnvironmentVariable("PATH")
+        start.EnvironmentVariables("PATH") = stubsFolder & ":" & Environment.GetEnvironmentVariable("PATH")
         Using program As Process = Process.Start(start)
             program.StandardInput.Write(answers)
             program.StandardInput.Close()
@@ -139,7 +140,7 @@ Public Class ProfilerTests
 
         Dim pathLine As String = Report.Split({vbLf}, StringSplitOptions.None).SkipWhile(Function(line) line <> "Environmental Path:").ElementAt(1)
         Assert.Contains("--------------- Environment ---------------" & vbLf & vbLf & "User " & Environment.UserName & " runs the profiler as administrator" & vbLf & vbLf & "Environmental Path:", Report)
-        Assert.StartsWith(IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs")) & ":", pathLine)
+        Assert.StartsWith(stubsFolder & ":", pathLine)
     End Sub
 
     <Fact>
