@@ -100,7 +100,8 @@ Module SysInfoConsoleMain
 
     ''' <summary>
     ''' The runas verb only works with UseShellExecute set to True. WaitForExit keeps this
-    ''' unelevated instance open until the elevated copy closes.
+    ''' unelevated instance open until the elevated copy closes. A declined prompt makes Start
+    ''' throw, and this instance then ends.
     ''' </summary>
     Private Sub SelfElevateModule(argArray() As String)
         Dim myProcess As New Process
@@ -112,8 +113,11 @@ Module SysInfoConsoleMain
 
             .StartInfo.Verb = "runas"
             .StartInfo.UseShellExecute = True
-            .Start()
-            .WaitForExit()
+            Try
+                .Start()
+                .WaitForExit()
+            Catch ex As ComponentModel.Win32Exception
+            End Try
 
         End With
     End Sub
