@@ -409,7 +409,8 @@ Public Class SystemHardwareInfo
                     Next
                     nicInfo.IPSubnet = str
 
-                    nicInfo.DHCPServer = wmiObject.DHCPServer
+                    ' A static address has no DHCP server, which WMI reports as null.
+                    nicInfo.DHCPServer = If(IsDBNull(wmiObject.DHCPServer), "", wmiObject.DHCPServer)
                     strInfo.Add(nicInfo)
 
                 Catch ex As Exception

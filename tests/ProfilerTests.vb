@@ -104,7 +104,7 @@ Public Class ProfilerTests
     Public Sub NetworkSectionShowsTheCytaVioAdapterAndComparesTheOthers()
         RunProfiler("'Win32_NetworkAdapterConfiguration': [
             {'Description': 'cytaVio Ethernet Adapter', 'IPEnabled': true, 'IPAddress': ['192.168.10.20', 'fe80::2'], 'IPSubnet': ['255.255.0.0', '64'], 'DefaultIPGateway': ['192.168.10.1'], 'DHCPServer': '192.168.10.1'},
-            {'Description': 'Onboard', 'IPEnabled': true, 'IPAddress': ['192.168.10.20'], 'IPSubnet': ['255.255.0.0'], 'DHCPServer': ''}]", "n" & vbLf & vbLf)
+            {'Description': 'Onboard', 'IPEnabled': true, 'IPAddress': ['192.168.10.20'], 'IPSubnet': ['255.255.0.0']}]", "n" & vbLf & vbLf)
 
         Assert.Contains("---------------- IP address of cytaVio ----------------------" & vbLf &
             "Name:cytaVio Ethernet Adapter  Gateway:192.168.10.1  IP:192.168.10.20  Subnet:255.255.0.0  DHCP:192.168.10.1" & vbLf &
