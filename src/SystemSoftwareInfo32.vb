@@ -100,9 +100,8 @@ Public Class SystemSoftwareInfo32
 
 
         Try
-            ' The key is opened with write access. If that is refused, the exception is swallowed
-            ' and nothing is recorded for this path.
-            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path, True)
+            ' The key is opened read-only, which needs no administrator rights.
+            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
 
             If rKey IsNot Nothing Then
 
@@ -142,7 +141,7 @@ Public Class SystemSoftwareInfo32
 
         Dim alSoftware As New ArrayList
         Try
-            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path, True)
+            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
 
             If rKey IsNot Nothing Then
 
@@ -180,7 +179,7 @@ Public Class SystemSoftwareInfo32
 
         Dim alSoftware As New ArrayList
         Try
-            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path, True)
+            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
 
             If rKey IsNot Nothing Then
 
@@ -213,7 +212,7 @@ Public Class SystemSoftwareInfo32
             Dim regPath As String = path
 
 
-            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regPath, True)
+            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regPath)
 
 
             If rKey IsNot Nothing Then
@@ -331,7 +330,7 @@ Public Class SystemSoftwareInfo32
             Dim regPath As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall"
 
 
-            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regPath, True)
+            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regPath)
 
             If rKey IsNot Nothing Then
 
