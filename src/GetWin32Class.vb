@@ -180,8 +180,11 @@ Public Class GetWin32Class
                         End If
                     Catch ex As Exception
 
+                    Finally
+                        If key IsNot Nothing Then key.Close()
                     End Try
                 Next
+                regKey.Close()
             Else
                 devInfo_struct.field5 = Nothing
             End If
