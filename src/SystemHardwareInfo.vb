@@ -251,6 +251,7 @@ Public Class SystemHardwareInfo
         Dim bankLabel As String
         For Each listSoftObject In properties
             bankLabel = ""
+            memorysize = 0
             If listSoftObject.BankLabel <> Nothing Then
                 bankLabel = listSoftObject.BankLabel & "  "
             End If
