@@ -204,7 +204,7 @@ Public Class DisplayForm_C
                     str = stripSpace(NC.DHCPServer)
                     strDHCP = "  DHCP:" + str
                     Console.Write("  DHCP:" + str)
-                    sw.Write("  DHCP:" & NC.DHCPServer)
+                    sw.Write("  DHCP:" + str)
                     Console.WriteLine()
                     sw.WriteLine()
                 End If
