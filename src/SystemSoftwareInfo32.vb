@@ -115,7 +115,9 @@ Public Class SystemSoftwareInfo32
 
                         ' Any exception inside this loop abandons the remaining subkeys of the
                         ' key. Entries already added are kept.
-                        Dim result As String = Registry.LocalMachine.OpenSubKey(path & "\" & sk).GetValue("Install Path")
+                        Dim skKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path & "\" & sk)
+                        Dim result As String = skKey.GetValue("Install Path")
+                        skKey.Close()
                         If result IsNot Nothing Then
 
                             sTitle.title = appName
@@ -132,6 +134,7 @@ Public Class SystemSoftwareInfo32
 
                 Catch ex As Exception
                 End Try
+                rKey.Close()
             End If
         Catch ex As Exception
         End Try
@@ -341,7 +344,9 @@ Public Class SystemSoftwareInfo32
                     For Each sk In sKeys
 
                         ' Uninstall subkeys without a DisplayName are skipped.
-                        Dim installString As String = Registry.LocalMachine.OpenSubKey(regPath & "\" & sk).GetValue("DisplayName")
+                        Dim skKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regPath & "\" & sk)
+                        Dim installString As String = skKey.GetValue("DisplayName")
+                        skKey.Close()
 
                         If installString IsNot Nothing Then
 
@@ -361,6 +366,7 @@ Public Class SystemSoftwareInfo32
                 Catch ex As Exception
                     Return ""
                 End Try
+                rKey.Close()
             End If
 
         Catch ex As Exception
