@@ -9,8 +9,7 @@ Public Class GetWin32Class
         Dim field0, field1, field2, field3, field4, field5, field6, field7 As String
     End Structure
     ''' <summary>
-    ''' These are device setup class GUIDs. The display class value is also written literally in the
-    ''' registry path in getWin32_VideoController, so both must change together.
+    ''' These are device setup class GUIDs.
     ''' </summary>
     Public Const GUID_Display As String = "{4D36E968-E325-11CE-BFC1-08002BE10318}"
     Public Const GUID_MEDIA As String = "{4D36E96C-E325-11CE-BFC1-08002BE10318}"
@@ -146,7 +145,7 @@ Public Class GetWin32Class
             End If
 
             'Get vbios version
-            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Class\{4D36E968-E325-11CE-BFC1-08002BE10318}\")
+            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Class\" & GUID_Display & "\")
             Dim i As Integer
             Dim key As Microsoft.Win32.RegistryKey
             Dim obj As Object

@@ -58,16 +58,16 @@ Public Class SystemHardwareInfo
         ' This one filters on the DeviceClass name rather than a class GUID.
         getHWItemsCytavio("cytaVioDevices")
         Console.Write(".")
-        getHwItems("{4D36E96E-E325-11CE-BFC1-08002BE10318}")
+        getHwItems(GetWin32Class.GUID_Monitor)
         Console.Write(".")
-        getHwItems("{4D36E968-E325-11CE-BFC1-08002BE10318}")
+        getHwItems(GetWin32Class.GUID_Display)
         Console.Write(".")
         ' Adds only the first adapter in this class whose name contains "cytavio".
-        getNicCytavio("{4D36E972-E325-11CE-BFC1-08002BE10318}")
+        getNicCytavio(GetWin32Class.GUID_NIC)
         Console.Write(".")
-        getHwItems("{36FC9E60-C465-11CF-8056-444553540000}")
+        getHwItems(GetWin32Class.GUID_USB)
         Console.Write(".")
-        getHwItems("{50127DC3-0F36-415E-A6CC-4CB3BE910B65}")
+        getHwItems(GetWin32Class.GUID_Processor)
         Console.WriteLine(".")
     End Sub
     'retrieve info for specific hardware based on guid
