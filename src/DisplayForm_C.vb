@@ -70,7 +70,7 @@ Public Class DisplayForm_C
             Console.WriteLine(My.Computer.Info.OSFullName + My.Computer.Info.OSVersion)
             sw.WriteLine(My.Computer.Info.OSFullName + My.Computer.Info.OSVersion)
 
-            DisplayMemeory(sw)
+            DisplayMemory(sw)
 
             DisplayNetworkConfiguration(sw)
 
@@ -111,7 +111,7 @@ Public Class DisplayForm_C
         End Try
     End Sub
 
-    Private Sub DisplayMemeory(ByRef sw As StreamWriter)
+    Private Sub DisplayMemory(ByRef sw As StreamWriter)
         Dim intMem As Long = 0
 
         Console.WriteLine()

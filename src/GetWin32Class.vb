@@ -149,28 +149,28 @@ Public Class GetWin32Class
             Dim i As Integer
             Dim key As Microsoft.Win32.RegistryKey
             Dim obj As Object
-            Dim subKeyContents As String
-            Dim SubKeyName As String
+            Dim biosString As String
+            Dim matchingDeviceId As String
 
             If Not regKey Is Nothing Then
-                ' Subkeys without MatchingDeviceID make SubKeyName Nothing, so ToLower throws. The
-                ' empty Catch skips that subkey and the loop carries on.
+                ' Subkeys without MatchingDeviceID make matchingDeviceId Nothing, so ToLower throws.
+                ' The empty Catch skips that subkey and the loop carries on.
                 For i = 0 To regKey.SubKeyCount - 1
                     Try
                         key = regKey.OpenSubKey(regKey.GetSubKeyNames(i) + "\")
-                        SubKeyName = key.GetValue("MatchingDeviceID")
+                        matchingDeviceId = key.GetValue("MatchingDeviceID")
 
                         ' Matching is by containment, so the full instance path must contain the
                         ' stored hardware ID. The first subkey with a BiosString value wins.
-                        If strDeviceID.ToLower().Contains(SubKeyName.ToLower()) Then
+                        If strDeviceID.ToLower().Contains(matchingDeviceId.ToLower()) Then
                             obj = key.GetValue("HardwareInformation.BiosString")
                             If Not obj Is Nothing Then
                                 'convert vbios info from bytes to text
-                                subKeyContents = byteConverter(obj)
+                                biosString = byteConverter(obj)
                                 ' An empty conversion result also counts as Nothing here, so no
                                 ' "vBios:" entry is written.
-                                If Not subKeyContents = Nothing Then
-                                    devInfo_struct.field5 = "vBios:" + subKeyContents
+                                If Not biosString = Nothing Then
+                                    devInfo_struct.field5 = "vBios:" + biosString
                                 Else
                                     devInfo_struct.field5 = Nothing
                                 End If
@@ -229,29 +229,29 @@ Public Class GetWin32Class
 
     End Function
 
-    'Create Method to convert byte to text
-    Private Function byteConverter(ByVal str As Byte()) As String
+    'Converts bytes to text
+    Private Function byteConverter(ByVal bytes As Byte()) As String
         Dim ret As String = ""
         Dim i As Integer
 
         ' Keeps every second byte, reading the UTF-16LE registry value as single-byte text, so
         ' bytes 41 00 42 00 give "AB". Characters above one byte lose their high byte, and a
         ' trailing zero pair becomes a null character.
-        For i = 0 To str.Length - 1 Step 2
-            ret += Convert.ToChar(str(i))
+        For i = 0 To bytes.Length - 1 Step 2
+            ret += Convert.ToChar(bytes(i))
         Next
 
         Return ret
     End Function
 
-    Private Function serialNumberConverter(ByVal str As Object()) As String
+    Private Function serialNumberConverter(ByVal codes As Object()) As String
         Dim ret As String = ""
         Dim i As Integer
         Try
-            For i = 0 To str.Length - 1
+            For i = 0 To codes.Length - 1
                 ' Each SerialNumberId code becomes one character, and trailing zeros become null
                 ' characters. A Nothing array or a code that cannot convert returns "unknown".
-                ret += Convert.ToChar(str(i))
+                ret += Convert.ToChar(codes(i))
             Next
             Return ret
         Catch ex As Exception

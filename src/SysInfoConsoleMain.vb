@@ -21,9 +21,9 @@ Module SysInfoConsoleMain
         ' When not elevated, this instance only offers to relaunch itself with admin rights
         ' and then ends; all profiling happens in the elevated copy.
         If Not UacHelper.IsProcessElevated Then
-            Dim resulta As MsgBoxResult = MsgBox("You must run this application as an administrator. An attempt will be made to run as an admin. Otherwise please run the file by right clicking and selecting ""Run as Admin"".", MsgBoxStyle.OkCancel, "cytaVio System Profiler")
+            Dim result As MsgBoxResult = MsgBox("You must run this application as an administrator. An attempt will be made to run as an admin. Otherwise please run the file by right clicking and selecting ""Run as Admin"".", MsgBoxStyle.OkCancel, "cytaVio System Profiler")
             Console.WriteLine("You must run this application as an administrator. An attempt will be made to run as an admin. Otherwise please run the file by right clicking and selecting ""Run as Admin"".")
-            If resulta = MsgBoxResult.Ok Then
+            If result = MsgBoxResult.Ok Then
                 'attempt to run as an administrator.
                 SelfElevateModule(argArray)
             End If
@@ -33,8 +33,8 @@ Module SysInfoConsoleMain
             ' Element 0 of the command line is the executable path. Making its folder the
             ' current directory lets the relative logFileName and ZSTrackingConsole.exe
             ' resolve beside the program.
-            Dim startInfo As FileInfo = New FileInfo(argArray(0))
-            System.IO.Directory.SetCurrentDirectory(startInfo.DirectoryName)
+            Dim programFile As FileInfo = New FileInfo(argArray(0))
+            System.IO.Directory.SetCurrentDirectory(programFile.DirectoryName)
 
             'creates object(s)
             hardwareInfo = New SystemHardwareInfo()
@@ -158,8 +158,8 @@ Module SysInfoConsoleMain
 
     Private Sub ExportToFile()
 
-        Dim stx As New DisplayForm_C
-        stx.displayStuff()
+        Dim report As New DisplayForm_C
+        report.displayStuff()
 
     End Sub
 
@@ -294,14 +294,14 @@ Module SysInfoConsoleMain
     ''' </summary>
     Private Function getPathRecursive(ByVal startDir As String, ByVal filename As String) As String
         ' inspired by the solution given here: http://stackoverflow.com/a/356043
-        Dim currentFolders As List(Of String) = New List(Of String)
+        Dim foundFiles As List(Of String) = New List(Of String)
         Dim foldersToSearch As Stack(Of String) = New Stack(Of String)
         foldersToSearch.Push(startDir)
 
         While foldersToSearch.Count > 0
             Dim currentDir As String = foldersToSearch.Pop()
             Try
-                currentFolders.AddRange(Directory.GetFiles(currentDir, filename))
+                foundFiles.AddRange(Directory.GetFiles(currentDir, filename))
 
                 For Each folder In Directory.GetDirectories(currentDir)
                     foldersToSearch.Push(folder)
@@ -309,8 +309,8 @@ Module SysInfoConsoleMain
             Catch ex As Exception
             End Try
         End While
-        If currentFolders.Count > 0 Then
-            Return currentFolders.Item(0)
+        If foundFiles.Count > 0 Then
+            Return foundFiles.Item(0)
 
         End If
         Return ""

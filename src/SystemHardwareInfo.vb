@@ -202,37 +202,37 @@ Public Class SystemHardwareInfo
     Public Sub getBios()
         Try
             Dim objWMIService As Object = GetObject("winmgmts:\\.\root\cimv2")
-            Dim properties As Object = objWMIService.ExecQuery("Select * from Win32_Bios")
-            Dim listSoftObject As Object
-            Dim softInfo As New ArrayList
+            Dim wmiObjectSet As Object = objWMIService.ExecQuery("Select * from Win32_Bios")
+            Dim wmiObject As Object
+            Dim biosInfo As New ArrayList
             Dim releaseDate As String
 
-            For Each listSoftObject In properties
+            For Each wmiObject In wmiObjectSet
 
-                If listSoftObject.Version <> Nothing Then
-                    softInfo.Add("Bios Version:" & listSoftObject.SMBIOSBIOSVersion)
+                If wmiObject.Version <> Nothing Then
+                    biosInfo.Add("Bios Version:" & wmiObject.SMBIOSBIOSVersion)
                 Else
-                    softInfo.Add("Bios Version:Unknown")
+                    biosInfo.Add("Bios Version:Unknown")
                 End If
 
-                If listSoftObject.Manufacturer <> Nothing Then
-                    softInfo.Add("Manufacturer:" & listSoftObject.Manufacturer)
+                If wmiObject.Manufacturer <> Nothing Then
+                    biosInfo.Add("Manufacturer:" & wmiObject.Manufacturer)
                 Else
-                    softInfo.Add("Manufacturer:Unknown")
+                    biosInfo.Add("Manufacturer:Unknown")
                 End If
                 ' ReleaseDate is a CIM datetime such as 20140512000000.000000+000. Its first eight
                 ' characters give 2014-05-12.
-                releaseDate = listSoftObject.ReleaseDate
+                releaseDate = wmiObject.ReleaseDate
                 ' AndAlso keeps Length from being read when the date is missing. Anything of eight
                 ' characters or fewer is written as an empty date.
-                If listSoftObject.ReleaseDate <> Nothing AndAlso releaseDate.Length > 8 Then
-                    softInfo.Add("ReleaseDate:" & releaseDate.Substring(0, 4) & "-" & releaseDate.Substring(4, 2) & "-" & releaseDate.Substring(6, 2))
+                If wmiObject.ReleaseDate <> Nothing AndAlso releaseDate.Length > 8 Then
+                    biosInfo.Add("ReleaseDate:" & releaseDate.Substring(0, 4) & "-" & releaseDate.Substring(4, 2) & "-" & releaseDate.Substring(6, 2))
                 Else
-                    softInfo.Add("ReleaseDate:")
+                    biosInfo.Add("ReleaseDate:")
 
                 End If
             Next
-            alBios = softInfo
+            alBios = biosInfo
         Catch ex As Exception
             ' After a failure the list holds one message line instead of the labelled fields.
             alBios = Nothing
@@ -244,35 +244,35 @@ Public Class SystemHardwareInfo
 
     Private Sub getMemory()
         Dim objWMIService As Object = GetObject("winmgmts:\\.\root\cimv2")
-        Dim properties As Object = objWMIService.ExecQuery("Select * from Win32_PhysicalMemory")
-        Dim listSoftObject As Object
+        Dim wmiObjectSet As Object = objWMIService.ExecQuery("Select * from Win32_PhysicalMemory")
+        Dim wmiObject As Object
         Dim listing As New ArrayList
         Dim memorysize As Long = 0
         Dim bankLabel As String
-        For Each listSoftObject In properties
+        For Each wmiObject In wmiObjectSet
             bankLabel = ""
             memorysize = 0
-            If listSoftObject.BankLabel <> Nothing Then
-                bankLabel = listSoftObject.BankLabel & "  "
+            If wmiObject.BankLabel <> Nothing Then
+                bankLabel = wmiObject.BankLabel & "  "
             End If
             ' IsNumeric guards the assignment to the Long. The label still uses the raw value, so
             ' 4294967296 bytes shows as 4096MB.
-            If Not IsDBNull(listSoftObject.Capacity) Then
-                If IsNumeric(listSoftObject.Capacity) Then
-                    memorysize = listSoftObject.Capacity
+            If Not IsDBNull(wmiObject.Capacity) Then
+                If IsNumeric(wmiObject.Capacity) Then
+                    memorysize = wmiObject.Capacity
                 End If
 
-                bankLabel += (listSoftObject.Capacity / 1024) / 1024 & "MB  "
+                bankLabel += (wmiObject.Capacity / 1024) / 1024 & "MB  "
             End If
-            If IsDBNull(listSoftObject.Speed) = False AndAlso listSoftObject.Speed <> Nothing Then
-                bankLabel += "Speed:" & listSoftObject.Speed & getMemorySpeedInfo(listSoftObject.Speed) & "  "
+            If IsDBNull(wmiObject.Speed) = False AndAlso wmiObject.Speed <> Nothing Then
+                bankLabel += "Speed:" & wmiObject.Speed & getMemorySpeedInfo(wmiObject.Speed) & "  "
             End If
 
-            If IsDBNull(listSoftObject.Manufacturer) = False AndAlso listSoftObject.Manufacturer <> Nothing Then
-                bankLabel += "Manufacturer:" & listSoftObject.Manufacturer & "  "
+            If IsDBNull(wmiObject.Manufacturer) = False AndAlso wmiObject.Manufacturer <> Nothing Then
+                bankLabel += "Manufacturer:" & wmiObject.Manufacturer & "  "
             End If
-            If IsDBNull(listSoftObject.PartNumber) = False AndAlso listSoftObject.PartNumber <> Nothing Then
-                bankLabel += "Part #:" & listSoftObject.PartNumber
+            If IsDBNull(wmiObject.PartNumber) = False AndAlso wmiObject.PartNumber <> Nothing Then
+                bankLabel += "Part #:" & wmiObject.PartNumber
             End If
 
             ' Entries alternate: even indexes hold the label text and odd indexes hold the size in

@@ -155,12 +155,12 @@ Public Class SystemSoftwareInfo32
                     Dim filepath As String = value
                     ' This runs before the Nothing check. When DisplayIcon is absent it throws,
                     ' and no Unity entry is added.
-                    Dim versionInfo__1 As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(filepath)
+                    Dim versionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(filepath)
 
                     If value IsNot Nothing Then
 
-                        name = versionInfo__1.FileDescription
-                        sTitle.extraInfo1 = versionInfo__1.ProductVersion
+                        name = versionInfo.FileDescription
+                        sTitle.extraInfo1 = versionInfo.ProductVersion
 
                         ' version holds the DisplayIcon file path, not a number. The product
                         ' version goes to extraInfo1.
