@@ -96,9 +96,6 @@ Public Class SystemSoftwareInfo32
 
     Private Sub getValues(ByVal appName As String, ByVal path As String)
 
-        Dim alSoftware As New ArrayList
-
-
         Try
             ' The key is opened read-only, which needs no administrator rights.
             Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
@@ -142,7 +139,6 @@ Public Class SystemSoftwareInfo32
 
     Private Sub getUnityInfo(ByVal appname As String, ByVal path As String)
 
-        Dim alSoftware As New ArrayList
         Try
             Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
 
@@ -151,11 +147,10 @@ Public Class SystemSoftwareInfo32
                 Dim sTitle As New softwareTitleStruct
                 Try
                     Dim version As String = "", name As String = ""
-                    Dim value As String = Registry.LocalMachine.OpenSubKey(path).GetValue("DisplayIcon")
-                    Dim filepath As String = value
+                    Dim value As String = rKey.GetValue("DisplayIcon")
                     ' This runs before the Nothing check. When DisplayIcon is absent it throws,
                     ' and no Unity entry is added.
-                    Dim versionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(filepath)
+                    Dim versionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(value)
 
                     If value IsNot Nothing Then
 
@@ -180,7 +175,6 @@ Public Class SystemSoftwareInfo32
     End Sub
     Private Sub getUnityPatch(ByVal appname As String, ByVal path As String)
 
-        Dim alSoftware As New ArrayList
         Try
             Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
 
@@ -191,9 +185,9 @@ Public Class SystemSoftwareInfo32
                     ' Missing DisplayName or DisplayVersion values leave empty strings, and the
                     ' entry is still added.
                     Dim version As String = "", name As String = ""
-                    Dim value As String = Registry.LocalMachine.OpenSubKey(path).GetValue("DisplayName")
+                    Dim value As String = rKey.GetValue("DisplayName")
                     If value IsNot Nothing Then name = value
-                    value = Registry.LocalMachine.OpenSubKey(path).GetValue("DisplayVersion")
+                    value = rKey.GetValue("DisplayVersion")
                     If value IsNot Nothing Then version = value
 
                     sTitle.title = name
@@ -209,13 +203,8 @@ Public Class SystemSoftwareInfo32
     End Sub
     Private Sub getValuesAutodesk(ByVal appName As String, ByVal path As String)
 
-        Dim alSoftware As New ArrayList
-
         Try
-            Dim regPath As String = path
-
-
-            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regPath)
+            Dim rKey As RegistryKey = Registry.LocalMachine.OpenSubKey(path)
 
 
             If rKey IsNot Nothing Then
@@ -226,11 +215,9 @@ Public Class SystemSoftwareInfo32
                     Dim sKeys As String() = rKey.GetSubKeyNames
                     For Each sk In sKeys
                         Dim masterVer As String = ""
-                        Dim runtimeVer As String = ""
                         Dim releaseVer As String = ""
                         Dim installPath As String = ""
                         Dim instName As String = ""
-                        Dim value As String = ""
 
                         ' The title is reset on every subkey because the Showcase branch below
                         ' overwrites it.
@@ -247,16 +234,15 @@ Public Class SystemSoftwareInfo32
                                 ' This takes the data of the first value under InstallPath,
                                 ' whatever its name. If the key has no values, names(0) throws and
                                 ' this subkey is skipped.
-                                installPath = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("Setup").OpenSubKey("InstallPath").GetValue(names(0))
+                                installPath = rkey2.GetValue(names(0))
                             End If
 
                             If appName.ToLower.Contains("showcase") Then
                                 rkey2 = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("Setup").OpenSubKey("ProductName")
                                 If rkey2 IsNot Nothing Then
-                                    Dim names() As String = rkey2.GetValueNames()
                                     ' If SHOWCASE_PRODUCT_NAME is absent, GetValue returns Nothing
                                     ' and the title becomes Nothing.
-                                    instName = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("Setup").OpenSubKey("ProductName").GetValue("SHOWCASE_PRODUCT_NAME")
+                                    instName = rkey2.GetValue("SHOWCASE_PRODUCT_NAME")
                                     sTitle.title = instName
 
                                 End If
@@ -265,14 +251,12 @@ Public Class SystemSoftwareInfo32
 
                             rkey2 = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("AppInfo")
                             If rkey2 IsNot Nothing Then
-                                Dim names() As String = rkey2.GetValueNames()
-                                masterVer = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("AppInfo").GetValue("Master")
+                                masterVer = rkey2.GetValue("Master")
                             End If
 
                             rkey2 = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("AppInfo")
                             If rkey2 IsNot Nothing Then
-                                Dim names() As String = rkey2.GetValueNames()
-                                releaseVer = Registry.LocalMachine.OpenSubKey(path & "\" & sk).OpenSubKey("AppInfo").GetValue("Release")
+                                releaseVer = rkey2.GetValue("Release")
                             End If
 
                             ' Master goes to version and Release goes to extraInfo1.
@@ -298,7 +282,6 @@ Public Class SystemSoftwareInfo32
     End Sub
 
     Private Sub getValuesVRPN(ByVal name As String, ByVal path As String)
-        Dim alSoftware As New ArrayList
         Try
 
             Dim sTitle As New softwareTitleStruct
@@ -329,7 +312,6 @@ Public Class SystemSoftwareInfo32
         Dim installedRunTimesString As String = ""
 
         Try
-            Dim alSoftware As New ArrayList
             Dim regPath As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall"
 
 
@@ -337,7 +319,6 @@ Public Class SystemSoftwareInfo32
 
             If rKey IsNot Nothing Then
 
-                Dim sTitle As New softwareTitleStruct
                 Try
                     Dim sKeys As String() = rKey.GetSubKeyNames
 
