@@ -109,7 +109,7 @@ Public Class GetWin32Class
     End Function
 
     Public Function getWin32_VideoController(ByVal strDeviceID As String) As ArrayList
-        Dim itemCollection, item, DevInfo_struct_zStation As Object
+        Dim itemCollection, item As Object
         Dim regKey As Microsoft.Win32.RegistryKey
         Dim returnDevices = New ArrayList
 
@@ -133,8 +133,6 @@ Public Class GetWin32Class
             End If
 
             devInfo_struct.field3 = "Driver Version:" & item.DriverVersion
-
-            DevInfo_struct_zStation = item
 
             ' A late-bound comparison with Nothing treats zero as Nothing, so a zero or DBNull
             ' AdapterRAM leaves field4 Nothing.

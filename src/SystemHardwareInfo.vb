@@ -162,11 +162,7 @@ Public Class SystemHardwareInfo
             Dim wmiObjectSet As Object = wmiService.ExecQuery("Select * from Win32_PnPSignedDriver WHERE ClassGuid=""" & guid & """")
             Dim wmiObject As Object
             Dim hwStruct As devicePnpSignedDriverStruct
-            Dim count = wmiObjectSet.count
-            Dim devName
             For Each wmiObject In wmiObjectSet
-                devName = wmiObject.DeviceName
-
                 ' ToLower makes the match case-insensitive.
                 If wmiObject.DeviceName.ToString.ToLower.Contains("cytavio") Then
                     Try
@@ -235,7 +231,6 @@ Public Class SystemHardwareInfo
             alBios = biosInfo
         Catch ex As Exception
             ' After a failure the list holds one message line instead of the labelled fields.
-            alBios = Nothing
             alBios = New ArrayList
             alBios.Add("Unable to retrieve information")
         End Try
@@ -385,7 +380,7 @@ Public Class SystemHardwareInfo
 
 
                     nicInfo.description = wmiObject.description
-                    nicInfo.IPEnabled = CStr(wmiObject.IPEnabled)
+                    nicInfo.IPEnabled = wmiObject.IPEnabled
 
                     Dim str As String = ""
                     ' Only the gateway is checked for DBNull. If IPAddress or IPSubnet can't be
@@ -415,7 +410,6 @@ Public Class SystemHardwareInfo
                     strInfo.Add(nicInfo)
 
                 Catch ex As Exception
-                    Dim str As String = ""
                 End Try
             Next
 
