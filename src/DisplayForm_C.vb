@@ -1,6 +1,4 @@
-Imports System
 Imports System.IO
-Imports System.Collections
 
 Public Class DisplayForm_C
     Dim sysHwInfo As SystemHardwareInfo
@@ -20,9 +18,7 @@ Public Class DisplayForm_C
         ' The queue is filled before the log file is opened. DisplayHardwareInfo drains it, so
         ' each call to this method prints only the devices it queued itself.
         For t = 0 To SysInfoConsoleMain.alHardware.Count - 1
-            Dim al As New ArrayList
-            al = sysHwInfo.getCurrentSelectedItem(SysInfoConsoleMain.alHardware(t).deviceId, SysInfoConsoleMain.alHardware(t).deviceClass)
-            qHW.Enqueue(al)
+            qHW.Enqueue(sysHwInfo.getCurrentSelectedItem(SysInfoConsoleMain.alHardware(t).deviceId, SysInfoConsoleMain.alHardware(t).deviceClass))
         Next
         Dim sw As StreamWriter = Nothing
 
@@ -92,9 +88,7 @@ Public Class DisplayForm_C
             Console.WriteLine()
             sw.WriteLine()
 
-            Dim U As New UacCheck
-            Dim s As String = ""
-            s = U.GetUserLevel()
+            Dim s As String = New UacCheck().GetUserLevel()
             Console.Write(s)
             sw.WriteLine(s)
             Console.WriteLine()
@@ -172,37 +166,27 @@ Public Class DisplayForm_C
 
             Console.WriteLine("---------------- IP address of cytaVio ----------------------")
 
-            Dim bolFl As Boolean = False
-            Dim strIP As String = ""
-            Dim strGW As String = ""
-            Dim strDHCP As String = ""
-            Dim strSub As String = ""
             ' Adapters are late-bound Objects, so the member names are resolved only at run
             ' time. The Contains match on the description is case-sensitive.
             For Each NC As Object In sysHwInfo.alNetworkConfiguration
                 If (NC.description.contains("cytaVio")) Then
-                    bolFl = True
                     Dim str As String = ""
                     Console.Write("Name:" & NC.description)
                     sw.Write("Name:" & NC.description)
 
                     str = stripSpace(NC.defaultIPGateway)
-                    strGW = "  Gateway:" + str
                     Console.Write("  Gateway:" + str)
                     sw.Write("  Gateway:" + str)
 
                     str = stripSpace(NC.IPAddress)
-                    strIP = "  IP:" + str
                     Console.Write("  IP:" + str)
                     sw.Write("  IP:" + str)
 
                     str = stripSpace(NC.IPSubnet)
-                    strSub = "  Subnet:" + str
                     Console.Write("  Subnet:" + str)
                     sw.Write("  Subnet:" + str)
 
                     str = stripSpace(NC.DHCPServer)
-                    strDHCP = "  DHCP:" + str
                     Console.Write("  DHCP:" + str)
                     sw.Write("  DHCP:" + str)
                     Console.WriteLine()
@@ -225,8 +209,6 @@ Public Class DisplayForm_C
                 End If
             Next
 
-            If bolFl = True Then
-            End If
         Catch ex As Exception
 
         End Try
@@ -292,8 +274,7 @@ Public Class DisplayForm_C
         ' Dequeuing empties the queue as it goes, so every queued device list is printed at
         ' most once.
         While qHW.Count > 0
-            Dim al As New ArrayList
-            al = qHW.Dequeue
+            Dim al As ArrayList = qHW.Dequeue
             Try
                 If al IsNot Nothing Then
                     For Each hw In al
