@@ -1,7 +1,6 @@
 #Region "Imports"
 Imports System.IO
 Imports System.Reflection
-Imports System.Security.Permissions
 
 #End Region
 
@@ -29,7 +28,6 @@ Module SysInfoConsoleMain
             End If
         Else
             'get the current directory
-            argArray = Environment.GetCommandLineArgs
             ' Element 0 of the command line is the executable path. Making its folder the
             ' current directory lets the relative logFileName and ZSTrackingConsole.exe
             ' resolve beside the program.
@@ -68,19 +66,18 @@ Module SysInfoConsoleMain
 
 
             Try
-                If answer.ToLower = "y" Or answer.ToLower.ToLower = "yes" Then
+                If answer.ToLower = "y" Or answer.ToLower = "yes" Then
 
                     If System.IO.File.Exists(filename) Then System.IO.File.Delete(filename)
 
 
                     Console.WriteLine("Collecting cytaVio log files")
-                    Dim created As Boolean = True
 
                     ' This inner Try lets a zip failure still reach showLogFiles and the exit
                     ' prompt.
                     Try
                         Console.WriteLine("Collecting cytaVio log files")
-                        created = newzip.prepareToZipFiles(filename, cytaVioLogDir, zipFolder)
+                        newzip.prepareToZipFiles(filename, cytaVioLogDir, zipFolder)
                         Console.WriteLine()
                         showZipDir(cytaVioLogDir)
                     Catch ex As Exception
@@ -123,10 +120,9 @@ Module SysInfoConsoleMain
     End Sub
 
     ''' <summary>
-    ''' The parameter is untyped, so it is an Object. Any error from opening Explorer is
-    ''' swallowed so the run continues.
+    ''' Any error from opening Explorer is swallowed so the run continues.
     ''' </summary>
-    Private Sub showZipDir(folderToZip)
+    Private Sub showZipDir(ByVal folderToZip As String)
         ' Displays zip folder
 
         Try
@@ -195,7 +191,7 @@ Module SysInfoConsoleMain
     Private Function ReadFirmwareVersions() As Boolean
         ' Runs tracking console and fetches firmware versions from it into the log file
 
-        Dim trackingConsolePath As String = ("ZSTrackingConsole.exe")
+        Dim trackingConsolePath As String = "ZSTrackingConsole.exe"
 
 
         Try
@@ -220,7 +216,7 @@ Module SysInfoConsoleMain
                 Dim commandoutput As String = ""
 
                 If myprog.HasExited Then
-                    commandoutput = myprog.StandardOutput.ReadToEnd()
+                    commandoutput = myStreamReader.ReadToEnd()
                 End If
 
                 writer.WriteLine()
@@ -266,9 +262,8 @@ Module SysInfoConsoleMain
                 ' The last-element test compares by value, so an earlier folder with the same
                 ' name as the file also stops the walk.
                 If ((element.IndexOf("svn") <> -1) And (element.IndexOf("build") <> -1)) Or element = pathArr(pathArr.Length - 1) Then
-                    Dim startPath As String = returnPath
-                    If File.Exists(startPath + "\" + subName) Then
-                        Return startPath + "\" + subName
+                    If File.Exists(returnPath + "\" + subName) Then
+                        Return returnPath + "\" + subName
 
                     End If
                     Exit For
@@ -277,7 +272,6 @@ Module SysInfoConsoleMain
                 End If
             Next
 
-            subName = pathArr(pathArr.Length - 1)
             foundFile = getPathRecursive(returnPath, subName)
         Catch ex As Exception
 
